@@ -195,7 +195,7 @@ Public Class SetupRMSPanel
                 ' Count "4" creates subkey "004" and stores Count as the string "5"; a missing
                 ' Count gives "000" and "1".
                 Temp = NzInt(.GetValue("Count"), 0)
-                .SetValue("Count", (Temp + 1), Microsoft.Win32.RegistryValueKind.String)
+                .SetValue("Count", (Temp + 1).ToString, Microsoft.Win32.RegistryValueKind.String)
             End With
 
             With Microsoft.Win32.Registry.LocalMachine.CreateSubKey(HookLocation & "\" & Temp.ToString("000"))
