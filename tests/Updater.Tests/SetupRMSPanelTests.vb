@@ -140,12 +140,13 @@ Public Class SetupRMSPanelTests
             Assert.Contains("Error: Unable to register.", Info(Wizard))
 
             ' A RegAsm that cannot be started fails the run.
-            File.Delete(Path.Combine(Folder, "C:", "Windows", "Microsoft.NET", "Framework", "v4.0.30319", "RegAsm"))
+            Dim RegAsm = Path.Combine(Folder, "C:", "Windows", "Microsoft.NET", "Framework", "v4.0.30319", "RegAsm")
+            File.Delete(RegAsm)
             Try
                 Assert.Equal(1, Click(Wizard, "StartRetrySetupBtn", "OK").Count)
                 Assert.Contains("Setup Failed: ", Info(Wizard))
             Finally
-                File.Copy(Path.Combine(Stubs, "RegAsm"), Path.Combine(Folder, "C:", "Windows", "Microsoft.NET", "Framework", "v4.0.30319", "RegAsm"))
+                File.Copy(Path.Combine(Stubs, "RegAsm"), RegAsm)
             End Try
         End Using
     End Sub
