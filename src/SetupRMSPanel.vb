@@ -124,9 +124,7 @@ Public Class SetupRMSPanel
                 If MessageBox.Show("Unable to unregister" & vbNewLine & "Continue?", "Updater", MessageBoxButtons.YesNo,
                                    MessageBoxIcon.Error) _
                     = DialogResult.No Then
-                    ' Declining here, or a failed register below, returns without throwing, so
-                    ' Start still runs the later steps and marks setup complete.
-                    Exit Sub
+                    Throw New Exception("Unable to unregister")
                 End If
             End If
 
@@ -141,6 +139,7 @@ Public Class SetupRMSPanel
                 MessageBox.Show("Unable to register.", "Updater", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 AddSetupInfo("Error: Unable to register.")
                 UpdateSetupProgress(33, "Error: Unable to register.")
+                Throw New Exception("Unable to register.")
             End If
             Thread.Sleep(250)
 
@@ -180,14 +179,16 @@ Public Class SetupRMSPanel
                                            If(Environment.Is64BitOperatingSystem, "Wow6432Node\", ""))
             Dim Temp As Integer
             'Check for installed Hooks
-            For Each SubKeyName As String In Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HookLocation, True).
-                GetSubKeyNames
-                If Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HookLocation & "\" & SubKeyName).GetValue(
-                    "ObjectName").Equals(objectName) Then
-                    AddSetupInfo("Hook for " & objectName & " already added")
-                    Exit Sub
-                End If
-            Next
+            Using HooksKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HookLocation, True)
+                For Each SubKeyName As String In HooksKey.GetSubKeyNames
+                    Using HookKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HookLocation & "\" & SubKeyName)
+                        If HookKey.GetValue("ObjectName").Equals(objectName) Then
+                            AddSetupInfo("Hook for " & objectName & " already added")
+                            Exit Sub
+                        End If
+                    End Using
+                Next
+            End Using
 
             'Hook is not installed - add it
             With Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HookLocation, True)
@@ -196,6 +197,7 @@ Public Class SetupRMSPanel
                 ' Count gives "000" and "1".
                 Temp = NzInt(.GetValue("Count"), 0)
                 .SetValue("Count", (Temp + 1).ToString, Microsoft.Win32.RegistryValueKind.String)
+                .Close()
             End With
 
             With Microsoft.Win32.Registry.LocalMachine.CreateSubKey(HookLocation & "\" & Temp.ToString("000"))
@@ -203,6 +205,7 @@ Public Class SetupRMSPanel
                 .SetValue("ObjectName", objectName)
                 .SetValue("Parameter", parameter)
                 AddSetupInfo("Hook for " & objectName & " added")
+                .Close()
             End With
 
         Catch ex As Exception

@@ -131,13 +131,16 @@ Public Class SetupRMSPanelTests
     Public Sub RegisterRMS_WhenRegAsmFails()
         Using Wizard = OpenWizard()
             File.Delete(Path.Combine(InstallFolder, "DalsafenRMS.dll"))
-            Tick(Wizard, "RegisterRMSCB")
-            ' Declining to continue leaves registering out.
-            Assert.Equal({"Unable to unregister" & vbNewLine & "Continue?"}, Click(Wizard, "StartRetrySetupBtn", "No"))
-            Assert.DoesNotContain("Unable to register", Info(Wizard))
+            Tick(Wizard, "RegisterRMSCB", "StatusCB")
+            ' Declining to continue leaves registering out and fails the run.
+            Assert.Equal({"Unable to unregister" & vbNewLine & "Continue?", "Unable to unregister"}, Click(Wizard, "StartRetrySetupBtn", "No", "OK"))
+            Assert.DoesNotContain("Unable to register.", Info(Wizard))
+            Assert.Contains("Setup Failed: Unable to unregister", Info(Wizard))
 
-            Assert.Equal({"Unable to unregister" & vbNewLine & "Continue?", "Unable to register."}, Click(Wizard, "StartRetrySetupBtn", "Yes", "OK"))
-            Assert.Contains("Error: Unable to register.", Info(Wizard))
+            Assert.Equal({"Unable to unregister" & vbNewLine & "Continue?", "Unable to register.", "Unable to register."}, Click(Wizard, "StartRetrySetupBtn", "Yes", "OK", "OK"))
+            Assert.Contains("Error: Unable to register." & vbNewLine & "Error: Unable to register" & vbNewLine & "Setup Failed: Unable to register.", Info(Wizard))
+            Assert.Equal("Setup Failed", Find(Of Label)(Wizard, "SetupProgressLbl").Text)
+            Assert.False(RmsFile("HTML", "Belvilix Status Update.htm"))
 
             ' A RegAsm that cannot be started fails the run.
             Dim RegAsm = Path.Combine(Folder, "C:", "Windows", "Microsoft.NET", "Framework", "v4.0.30319", "RegAsm")
