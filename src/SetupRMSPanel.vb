@@ -17,7 +17,7 @@ Public Class SetupRMSPanel
     Private SetupComplete As Boolean = False
 
     Private Selections As Integer = 4
-    Private Selected As Integer      'Number of True selctions from Me.OptionGroup.Controls
+    Private Selected As Integer      'Number of True selctions from Me.OptionsGB.Controls
 
     Public Overrides Function Setup() As Boolean
         SkipNext = 0
@@ -177,7 +177,7 @@ Public Class SetupRMSPanel
             ' (x86) folders used for the files.
             Dim HookLocation As String = F("SOFTWARE\{0}Microsoft\Retail Management System\Store Operations\Hooks",
                                            If(Environment.Is64BitOperatingSystem, "Wow6432Node\", ""))
-            Dim Temp As Integer
+            Dim HookCount As Integer
             'Check for installed Hooks
             Using HooksKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(HookLocation, True)
                 For Each SubKeyName As String In HooksKey.GetSubKeyNames
@@ -195,12 +195,12 @@ Public Class SetupRMSPanel
                 ' The new subkey is named from the old Count, padded to three digits. For example,
                 ' Count "4" creates subkey "004" and stores Count as the string "5"; a missing
                 ' Count gives "000" and "1".
-                Temp = NzInt(.GetValue("Count"), 0)
-                .SetValue("Count", (Temp + 1).ToString, Microsoft.Win32.RegistryValueKind.String)
+                HookCount = NzInt(.GetValue("Count"), 0)
+                .SetValue("Count", (HookCount + 1).ToString, Microsoft.Win32.RegistryValueKind.String)
                 .Close()
             End With
 
-            With Microsoft.Win32.Registry.LocalMachine.CreateSubKey(HookLocation & "\" & Temp.ToString("000"))
+            With Microsoft.Win32.Registry.LocalMachine.CreateSubKey(HookLocation & "\" & HookCount.ToString("000"))
                 .SetValue("HookType", hookType)
                 .SetValue("ObjectName", objectName)
                 .SetValue("Parameter", parameter)
