@@ -133,7 +133,7 @@ Public Class SetupRMSPanel
                                                              "/nologo /Codebase /tlb /verbose  ""DalsafenRMS.dll""", Location, 30000, False)
             Thread.Sleep(250)
             If ReturnValueReg.Contains("Types registered successfully") = True Then
-                AddSetupInfo("Types registered in: " & Location.ToString)
+                AddSetupInfo("Types registered in: " & Location)
                 UpdateSetupProgress(33, "Types registered successfully")
             Else
                 MessageBox.Show("Unable to register.", "Updater", MessageBoxButtons.OK, MessageBoxIcon.Error)
